@@ -692,9 +692,9 @@ Module CLI
                 End If
                 Err.Clear()
 
-                ' The usage text appears only when no switch was recognised and no earlier
-                ' message is pending. The first message set is the one printed.
-                If GotParameter = False And Trim(OutputSTR) = "" Then
+                ' The usage text appears when no switch was recognised or help was asked for,
+                ' and no earlier message is pending. The first message set is the one printed.
+                If (GotParameter = False Or GotInfoPara = True) And Trim(OutputSTR) = "" Then
                     OutputSTR = System.Environment.NewLine & "You need to call: " & vbNewLine & ExePath & " <options> <Full path to PDF File>" & vbNewLine & vbNewLine
                     OutputSTR = OutputSTR & "OPTIONS:" & vbNewLine & vbNewLine
                     For Each Option1 In Options
