@@ -82,8 +82,8 @@ Public Class PdfLibrary
         Next
         store.Close()
         For Each cert As X509Certificate2 In withKey
-            Dim container As String = ""
-            If TypeOf cert.PrivateKey Is ICspAsymmetricAlgorithm Then container = CType(cert.PrivateKey, ICspAsymmetricAlgorithm).CspKeyContainerInfo.KeyContainerName
+            Dim key As ICspAsymmetricAlgorithm = TryCast(cert.PrivateKey, ICspAsymmetricAlgorithm)
+            Dim container As String = If(key Is Nothing, "", key.CspKeyContainerInfo.KeyContainerName)
             If String.Equals(cert.Thumbprint, ReaderName, StringComparison.OrdinalIgnoreCase) Or
                String.Equals(cert.SerialNumber, ReaderName, StringComparison.OrdinalIgnoreCase) Or
                String.Equals(container, ReaderName, StringComparison.OrdinalIgnoreCase) Then Return cert
