@@ -364,6 +364,7 @@ Module CLI
                                                 Case "of"
                                                     OutPutFileName = Trim(l)
                                                     GotParameter = True
+                                                    DoRename = False
                                                     If OutPutFileName <> "" And OutputDirectory <> "" Then OutPutFile = OutputDirectory & OutPutFileName
                                                 Case "cr"
                                                     GotParameter = True
@@ -380,6 +381,7 @@ Module CLI
                                                 Case "o"
                                                     GotParameter = True
                                                     OutPutFile = Trim((l))
+                                                    DoRename = False
                                                     If OutPutFileName = "" And InStr(OutPutFile, "\") > 0 Then
                                                         OutPutFileName = Trim(Split(OutPutFile, "\")(UBound(Split(OutPutFile, "\"))))
                                                     End If
@@ -479,6 +481,7 @@ Module CLI
                             If DoOF = True Then
                                 DoOF = False
                                 OutPutFileName = Trim(l)
+                                DoRename = False
                                 If OutPutFileName <> "" And OutputDirectory <> "" Then OutPutFile = OutputDirectory & OutPutFileName
                             End If
 
@@ -502,6 +505,7 @@ Module CLI
                             If DoOUTPUT = True Then
                                 DoOUTPUT = False
                                 OutPutFile = Trim(l)
+                                DoRename = False
                                 If OutPutFileName = "" And InStr(OutPutFile, "\") > 0 Then
                                     OutPutFileName = Trim(Split(OutPutFile, "\")(UBound(Split(OutPutFile, "\"))))
                                 End If
@@ -563,12 +567,12 @@ Module CLI
                                                         InputDirectory = Trim(Left(SignFile, Len(SignFile) - 1 - Len(Trim(Split(SignFile, "\")(UBound(Split(SignFile, "\"))))))) + "\"
                                                     End If
 
-                                                    ' Without -of or -o, the output name defaults to
-                                                    ' "signed_" plus the input name and marks the result
-                                                    ' for in-place replacement.
+                                                    ' Without -of or a -o path, the output name defaults
+                                                    ' to "signed_" plus the input name. Without -o, the
+                                                    ' result is also marked for in-place replacement.
                                                     If OutPutFileName = "" And InStr(SignFile, "\") > 0 And InputFileName <> "" Then
                                                         OutPutFileName = "signed_" & InputFileName
-                                                        DoRename = True
+                                                        If OutPutFile = "" Then DoRename = True
                                                     End If
                                                     If OutputDirectory = "" And InStr(SignFile, "\") > 0 And InputDirectory <> "" Then
                                                         OutputDirectory = InputDirectory
@@ -635,7 +639,7 @@ Module CLI
                         If PDFEXP = r And r > 0 Then
 
                             r = InStrRev(LCase(worker), ":\", PDFEXP)
-                            If r <> PDFEXP Then
+                            If r > 1 Then
                                 ' r is the colon of ":\", so r - 1 is the drive letter, and
                                 ' the length runs through the end of ".pdf". With "c:\a\b.pdf"
                                 ' starting at position 7, r = 8 and PDFEXP = 13, so Mid(.., 7,
@@ -804,10 +808,10 @@ Module CLI
         End If
 
 
-        ' Once the output name is defaulted, DoRename makes the signed result replace the
-        ' input file under its own name after a successful signing.
+        ' Once the output name is defaulted without -o, DoRename makes the signed result
+        ' replace the input file under its own name after a successful signing.
         If InputFileName <> "" And OutPutFileName = "" Then
-            DoRename = True
+            If OutPutFile = "" Then DoRename = True
             OutPutFileName = "signed_" & InputFileName
         End If
 
@@ -924,9 +928,10 @@ Module CLI
                     End If
 
                     ' Once the editor took the document, the direct library signing below is
-                    ' skipped.
+                    ' skipped. OK is reported only when the editor wrote the output file.
                     If DirectCopy = True Then
                         OutputSTR = System.Environment.NewLine & "OK" & vbNewLine
+                        If System.IO.File.Exists(OutPutFile) = False Then OutputSTR = System.Environment.NewLine & "Could not sign: " & SignFile & System.Environment.NewLine
                     Else
 
 
@@ -942,6 +947,7 @@ Module CLI
                         h.CalledFromCLI = True
 
                         System.Console.WriteLine("Target file: " & OutPutFile)
+                        Dim TargetExisted As Boolean = System.IO.File.Exists(OutPutFile)
                         Err.Clear()
                         MyObjekt = h.Sign_PDF_EML(SignFile, OutPutFile, 0, 0, 0, 0, 0, 0, SIGN_Reason, SIGN_Location, ReaderName, signaturepicx)
 
@@ -968,8 +974,9 @@ Module CLI
                             End If
                             OutputSTR = System.Environment.NewLine & OutPutFile & " signed OK" & System.Environment.NewLine
                         Else
-                            ' A partial output file left by a failed signing is removed.
-                            If System.IO.File.Exists(OutPutFile) Then System.IO.File.Delete(OutPutFile)
+                            ' A partial output file left by a failed signing is removed. A target that
+                            ' was there before the signing is kept.
+                            If System.IO.File.Exists(OutPutFile) And TargetExisted = False Then System.IO.File.Delete(OutPutFile)
                             OutputSTR = System.Environment.NewLine & "Could not sign: " & SignFile & System.Environment.NewLine
                         End If
 

@@ -46,14 +46,20 @@ Public Class SigningTests
     End Sub
 
     <Fact>
-    Public Sub ExistingTargetIsOverwrittenOnlyWithOw()
+    Public Sub OutputFileIsWrittenAndAnExistingOneOverwrittenOnlyWithOw()
         Dim pdf As String = NewPdf("pdf/1.pdf")
         Dim target As String = NewPdf("out/t.pdf")
         Assert.Contains("Could not sign", Cli.Run(10, "-o", Cli.Win(target), Cli.Win(pdf)))
-        Assert.False(File.Exists(target))
-        NewPdf("out/t.pdf")
+        Assert.False(IsSigned(target))
         Assert.Contains("signed OK", Cli.Run(10, "-ow", "-o", Cli.Win(target), Cli.Win(pdf)))
         Assert.True(IsSigned(target))
+        ' An output option after the input, or a bare -o name, writes that file and keeps the input.
+        Assert.Contains("signed OK", Cli.Run(10, Cli.Win(pdf), "-o", Cli.Win(Path.Combine(Folder, "out", "after.pdf"))))
+        Assert.Contains("signed OK", Cli.Run(10, Cli.Win(pdf), "-of", "of.pdf"))
+        Assert.Contains("signed OK", Cli.Run(10, "-o", "bare.pdf", Cli.Win(pdf)))
+        Assert.True(IsSigned(Path.Combine(Folder, "out", "after.pdf")))
+        Assert.True(IsSigned(Path.Combine(Folder, "pdf", "of.pdf")))
+        Assert.True(IsSigned(Path.Combine(Folder, "pdf", "bare.pdf")))
         Assert.False(IsSigned(pdf))
     End Sub
 
