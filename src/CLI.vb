@@ -87,8 +87,8 @@ Module CLI
         Dim DoProceed As Boolean = False
         Dim i As Integer = 0
         Dim PDFEXP As Integer = 0
-        Dim joincts As Integer = 0
-        Dim PrintOp As Boolean = False
+        Dim WaitMilliseconds As Integer = 0
+        Dim DoWait As Boolean = False
 
         ' The working directory is switched to the system folder before the arguments are
         ' read, so relative paths resolve there rather than in the caller's directory.
@@ -221,7 +221,7 @@ Module CLI
                                     DoID = True
                                     GotParameter = True
                                 Case "w"
-                                    PrintOp = True
+                                    DoWait = True
                                     GotParameter = True
                                 Case "if"
                                     DoIF = True
@@ -322,9 +322,9 @@ Module CLI
                                                     Err.Clear()
                                                     ' A non-numeric -w value becomes 0, which disables
                                                     ' the wait.
-                                                    joincts = CInt(Trim(l))
+                                                    WaitMilliseconds = CInt(Trim(l))
                                                     If Err.Number <> 0 Then
-                                                        joincts = 0
+                                                        WaitMilliseconds = 0
                                                         Err.Clear()
                                                     End If
                                                 Case "id"
@@ -435,12 +435,12 @@ Module CLI
                                 DoCR = False
                                 CR = Trim(l)
                             End If
-                            If PrintOp = True Then
-                                PrintOp = False
+                            If DoWait = True Then
+                                DoWait = False
                                 Err.Clear()
-                                joincts = CInt(Trim(l))
+                                WaitMilliseconds = CInt(Trim(l))
                                 If Err.Number <> 0 Then
-                                    joincts = 0
+                                    WaitMilliseconds = 0
                                     Err.Clear()
                                 End If
 
@@ -601,8 +601,8 @@ Module CLI
                 Err.Clear()
                 ' This waits for -w milliseconds after parsing. Values of 0 and 1 skip the
                 ' wait.
-                If joincts > 1 Then
-                    System.Threading.Thread.Sleep(joincts)
+                If WaitMilliseconds > 1 Then
+                    System.Threading.Thread.Sleep(WaitMilliseconds)
                 End If
                 Err.Clear()
                 Dim donefilesearch As Boolean = False
