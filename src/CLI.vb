@@ -744,7 +744,7 @@ Module CLI
         Dim MyObjekt As Boolean = False
         Dim ReaderName As String = ""
 
-        Dim ob As String = ""
+        Dim Extension As String = ""
         Dim fn As String = ""
         Dim pt As String = ""
 
@@ -755,10 +755,10 @@ Module CLI
         Dim Siglogo As String = Trim(PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\PDF\picpath", False))
 
         Dim SignaturePicText As String = Trim(PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\PDF\signaturetext", False))
-        Dim signaturepicx As String = "2058FEA764"
+        Dim SignaturePicture As String = "2058FEA764"
         'Signature Picture required 2058FEA764
         Dim SignPicOut As String = Trim(PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\PDF\signpic", False))
-        Dim SignTextOut2 As String = Trim(PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\PDF\signtext", False))
+        Dim SignTextOut As String = Trim(PlainHelper.RegistryRW_STR("HKCU\Software\Selravio\PDF\signtext", False))
         Dim EditorObj As Object = Nothing
         Dim DirectCopy As Boolean = False
         Dim SaverLoop As Integer = 0
@@ -766,7 +766,7 @@ Module CLI
         ' Settings are read per user first. Each empty value falls back to the machine-wide
         ' key.
         If SignPicOut = "" Then SignPicOut = Trim(PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\PDF\signpic", True))
-        If SignTextOut2 = "" Then SignTextOut2 = Trim(PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\PDF\signtext", True))
+        If SignTextOut = "" Then SignTextOut = Trim(PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\PDF\signtext", True))
 
         If SignaturePicText = "" Then SignaturePicText = Trim(PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\PDF\signaturetext", True))
         If SIGN_Reason = "" Then SIGN_Reason = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\PDF\reason", True)
@@ -785,14 +785,14 @@ Module CLI
         ' A picture or text option set to "1" is switched off when its file or text is
         ' missing.
         If SignPicOut = "1" And Siglogo = "" Then SignPicOut = "0" 'No Picturefile selected, disable
-        If SignTextOut2 = "1" And SignaturePicText = "" Then SignTextOut2 = "0" 'No signature text, disable
+        If SignTextOut = "1" And SignaturePicText = "" Then SignTextOut = "0" 'No signature text, disable
 
-        ' The picture takes precedence over the text. When neither applies, signaturepicx
+        ' The picture takes precedence over the text. When neither applies, SignaturePicture
         ' keeps its initial value.
         If SignPicOut = "1" And Siglogo <> "" Then
-            signaturepicx = Siglogo
-        ElseIf SignTextOut2 = "1" And SignaturePicText <> "" Then
-            signaturepicx = SignaturePicText
+            SignaturePicture = Siglogo
+        ElseIf SignTextOut = "1" And SignaturePicText <> "" Then
+            SignaturePicture = SignaturePicText
         End If
 
         ' A missing directory or file name on one side is filled from the other, so "-od"
@@ -868,8 +868,8 @@ Module CLI
                     ' This default output sits next to the input with "_signed" before the
                     ' extension. For example, "c:\pdf\1.pdf" becomes "c:\pdf\1_signed.pdf".
                     If Trim(OutPutFile) = "" And InStr(LCase(SignFile), ".pdf") > 0 Then 'sign default
-                        ob = Split(SignFile, ".")(UBound(Split(SignFile, ".")))
-                        OutPutFile = Left(SignFile, Len(SignFile) - 1 - Len(ob)) & "_signed.pdf"
+                        Extension = Split(SignFile, ".")(UBound(Split(SignFile, ".")))
+                        OutPutFile = Left(SignFile, Len(SignFile) - 1 - Len(Extension)) & "_signed.pdf"
                     End If
                     ' This is reached only when the input has no ".pdf" in its path. The
                     ' prefix "signed_" is added to the bare file name, and the result later
@@ -949,7 +949,7 @@ Module CLI
                         System.Console.WriteLine("Target file: " & OutPutFile)
                         Dim TargetExisted As Boolean = System.IO.File.Exists(OutPutFile)
                         Err.Clear()
-                        MyObjekt = h.Sign_PDF_EML(SignFile, OutPutFile, 0, 0, 0, 0, 0, 0, SIGN_Reason, SIGN_Location, ReaderName, signaturepicx)
+                        MyObjekt = h.Sign_PDF_EML(SignFile, OutPutFile, 0, 0, 0, 0, 0, 0, SIGN_Reason, SIGN_Location, ReaderName, SignaturePicture)
 
                         ' Success requires three things: the library returned True, no error
                         ' was raised, and the output file exists.
