@@ -173,7 +173,7 @@ Module CLI
 
                         ' The leading "-" or "/" is dropped, and the long and short aliases
                         ' are mapped to one key before the Select.
-                        If Left(strArgument, "1") = "-" Or Left(strArgument, "1") = "/" Then
+                        If Left(strArgument, 1) = "-" Or Left(strArgument, 1) = "/" Then
                             strArgument = Trim(LCase(Right(strArgument, Len(strArgument) - 1)))
 
                             If strArgument = "p" Then
@@ -377,10 +377,10 @@ Module CLI
                                                     Serial = Trim(l)
                                                 Case "h"
                                                     GotParameter = True
-                                                    Hash = Trim((l))
+                                                    Hash = Trim(l)
                                                 Case "o"
                                                     GotParameter = True
-                                                    OutPutFile = Trim((l))
+                                                    OutPutFile = Trim(l)
                                                     DoRename = False
                                                     If OutPutFileName = "" And InStr(OutPutFile, "\") > 0 Then
                                                         OutPutFileName = Trim(Split(OutPutFile, "\")(UBound(Split(OutPutFile, "\"))))
@@ -398,7 +398,7 @@ Module CLI
                                                     ' value" form.
                                                     If Licenses > 9 Then
 
-                                                        Pin = Trim((l))
+                                                        Pin = Trim(l)
                                                     Else
                                                         If Trim(OutputSTR) = "" Then OutputSTR = "Selravio is not licensed to accept the PIN Paraemter"
                                                     End If
@@ -530,7 +530,6 @@ Module CLI
                                             If InStr(Commandline, l) > 0 Then
                                                 r = InStr(Commandline, l)
                                                 worker = Trim(Right(Commandline, Len(Commandline) - r + 1))
-                                                worker = worker
                                                 PDFEXP = InStr(LCase(worker), ".pdf")
 
                                                 If PDFEXP > 0 Then
@@ -863,7 +862,7 @@ Module CLI
                     If Trim(ReaderName) = "" Then ReaderName = Trim(UQ)
                     If Trim(ReaderName) = "" Then ReaderName = Trim(Serial)
                     If Trim(ReaderName) = "" Then ReaderName = Trim(Hash)
-                    If Trim(ReaderName) = "" Then ReaderName = Trim("0")
+                    If Trim(ReaderName) = "" Then ReaderName = "0"
 
                     ' This default output sits next to the input with "_signed" before the
                     ' extension. For example, "c:\pdf\1.pdf" becomes "c:\pdf\1_signed.pdf".
