@@ -23,14 +23,14 @@ Public Class Cli
     End Function
 
     Public Function RunHere(licenses As Long, args() As String) As String
-        Dim module1 As Type = Assembly.Load("SignerCLI").GetType("SignerCLI.CLI")
+        Dim cliModule As Type = Assembly.Load("SignerCLI").GetType("SignerCLI.CLI")
         Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Static
-        module1.GetField("Licenses", flags).SetValue(Nothing, licenses)
-        module1.GetField("argv", flags).SetValue(Nothing, New ReadOnlyCollection(Of String)(args))
-        module1.GetField("Commandline", flags).SetValue(Nothing, "SignerCLI.exe " & String.Join(" ", args))
+        cliModule.GetField("Licenses", flags).SetValue(Nothing, licenses)
+        cliModule.GetField("argv", flags).SetValue(Nothing, New ReadOnlyCollection(Of String)(args))
+        cliModule.GetField("Commandline", flags).SetValue(Nothing, "SignerCLI.exe " & String.Join(" ", args))
         Dim output As New StringWriter()
         Console.SetOut(output)
-        module1.GetMethod("Main").Invoke(Nothing, Nothing)
+        cliModule.GetMethod("Main").Invoke(Nothing, Nothing)
         Return output.ToString()
     End Function
 
